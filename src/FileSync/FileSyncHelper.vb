@@ -120,12 +120,14 @@ Module FileSyncHelper
                     pendingFolderId = Convert.ToInt32(modelComponentData1("folder_has_folder_child_desktop_id"))
                     pendingFileId = Convert.ToInt32(modelComponentData1("user_tree_id"))
                 End If
+                modelComponentData1.Close()
 
                 If pendingFolderId > 0 AndAlso pendingFileId > 0 Then
                     SftpClient.Download("/home/syncuser/SharedStore/" & Folderpath & "/" & pendingFileId.ToString & "/" & pendingFolderId.ToString & "/*", TempDirectory + FileSize.ToString & "/" & FileSize.ToString, TraversalMode.MatchFilesShallow, TransferMethod.Move, ActionOnExistingFiles.SkipAll)
                     modelComponentRecordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & pendingFileId & " AND through_users_tree_folder_id = " & pendingFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
                     modelComponentRecordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
                     modelComponentRecordData = modelComponentRecordCommand.ExecuteReader()
+                    modelComponentRecordData.Close()
                     ImportedFlags(pendingFileId) = True
                 End If
             End While
@@ -160,12 +162,14 @@ Module FileSyncHelper
                     linkedFolderId = Convert.ToInt32(modelComponentData1("linked_to_current_id"))
                     linkedFileId = Convert.ToInt32(modelComponentData1("user_tree_id"))
                 End If
+                modelComponentData1.Close()
 
                 If linkedFolderId > 0 AndAlso linkedFileId > 0 Then
                     SftpClient.Download("/home/syncuser/SharedStore/" & Folderpath & "/" & linkedFileId.ToString & "/" & linkedFolderId.ToString & "/*", TempDirectory + FileSize.ToString & "/" & FileSize.ToString, TraversalMode.MatchFilesShallow, TransferMethod.Move, ActionOnExistingFiles.SkipAll)
                     modelComponentRecordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & linkedFileId & " AND through_users_tree_folder_id = " & linkedFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
                     modelComponentRecordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
                     modelComponentRecordData = modelComponentRecordCommand.ExecuteReader()
+                    modelComponentRecordData.Close()
                     ExportedFlags(linkedFileId) = True
                 End If
             End While
@@ -201,12 +205,14 @@ Module FileSyncHelper
                     itemFolderId = Convert.ToInt32(modelComponentData1("folder_has_folder_child_desktop_id"))
                     itemFileId = Convert.ToInt32(modelComponentData1("user_tree_id"))
                 End If
+                modelComponentData1.Close()
 
                 If itemFolderId > 0 AndAlso itemFileId > 0 Then
                     SftpClient.Download("/home/syncuser/SharedStore/" & Folderpath & "/" & itemFileId.ToString & "/" & itemFolderId.ToString & "/*", TempDirectory + FileSize.ToString & "/" & FileSize.ToString, TraversalMode.MatchFilesShallow, TransferMethod.Move, ActionOnExistingFiles.SkipAll)
                     modelComponentRecordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & itemFileId & " AND through_users_tree_folder_id = " & itemFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
                     modelComponentRecordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
                     modelComponentRecordData = modelComponentRecordCommand.ExecuteReader()
+                    modelComponentRecordData.Close()
                     ProcessedFlags(itemFileId) = True
                 End If
             End While
@@ -242,12 +248,14 @@ Module FileSyncHelper
                     entryFolderId = Convert.ToInt32(modelComponentData1("through_users_tree_folder_id"))
                     entryFileId = Convert.ToInt32(modelComponentData1("user_tree_id"))
                 End If
+                modelComponentData1.Close()
 
                 If entryFolderId > 0 AndAlso entryFileId > 0 Then
                     SftpClient.Download("/home/syncuser/SharedStore/" & Folderpath & "/" & entryFileId.ToString & "/" & entryFolderId.ToString & "/*", TempDirectory + FileSize.ToString & "/" & FileSize.ToString, TraversalMode.MatchFilesShallow, TransferMethod.Move, ActionOnExistingFiles.SkipAll)
                     modelComponentRecordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & entryFileId & " AND through_users_tree_folder_id = " & entryFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
                     modelComponentRecordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
                     modelComponentRecordData = modelComponentRecordCommand.ExecuteReader()
+                    modelComponentRecordData.Close()
                     FailedFlags(entryFileId) = True
                 End If
             End While

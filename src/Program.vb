@@ -1,0 +1,5 @@
+Module Program
+    Sub Main()
+        FileSync.FileSyncHelper.RunApplication()
+    End Sub
+End Module
