@@ -1,8 +1,4 @@
 Public Class WindowTests
-    Public Sub New()
-        VelneTecFMain.ConnectServices()
-    End Sub
-
     <Fact>
     Public Sub StartShowsMainWindowAndRefusesWhileMutexHeld()
         Assert.IsType(Of VelneTecFMain)(Assert.Single(Dismissing(AddressOf FileSyncHelper.RunApplication)))

@@ -38,7 +38,6 @@ Module TdsServer
                         Case &H10 : Send(stream, LoginAnswer(data))
                         Case 1 : Send(stream, Run(db, Encoding.Unicode.GetString(data, BitConverter.ToInt32(data, 0), data.Length - BitConverter.ToInt32(data, 0)), New List(Of String), New List(Of Object)))
                         Case 3 : Send(stream, Rpc(db, data))
-                        Case 6 : Send(stream, Done(&H20, 0))
                     End Select
                 Loop
             End Using
