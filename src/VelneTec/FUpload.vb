@@ -53,11 +53,11 @@ Partial Public Class FUpload
         port = Resources2.StringTable.UjdQch7JJp(15212)
 
         ' An empty port leaves the URL as built. Otherwise the port goes right after the host
-        ' text, and every occurrence of that text is replaced.
+        ' text of the address, and the same text in the path stays as it is.
         If Not String.IsNullOrEmpty(port) Then
             remoteFileUri = New Uri(remoteFile)
             host = remoteFileUri.Host
-            remoteFile = remoteFile.Replace(host, host & Resources2.StringTable.UjdQch7JJp(2126) & port)
+            remoteFile = New Regex(Regex.Escape(host)).Replace(remoteFile, host & Resources2.StringTable.UjdQch7JJp(2126) & port, 1, remoteFileUri.Scheme.Length)
         End If
 
         ' Trailing slashes are trimmed so the separator is not doubled.
@@ -103,31 +103,35 @@ Partial Public Class FUpload
         UploadProgress.Maximum = CInt(fileSize \ bufferSize)
         UploadProgress.Value = 0
 
-        Do
-            bytesRead = fileStream.Read(buffer, 0, buffer.Length)
+        Try
+            Try
+                Do
+                    bytesRead = fileStream.Read(buffer, 0, buffer.Length)
 
-            If bytesRead > 0 Then
-                totalTransferred += bytesRead
+                    If bytesRead > 0 Then
+                        totalTransferred += bytesRead
 
-                uploadStream.Write(buffer, 0, bytesRead)
+                        uploadStream.Write(buffer, 0, bytesRead)
 
-                UploadProgress.Value = CInt(totalTransferred \ bufferSize)
+                        UploadProgress.Value = CInt(totalTransferred \ bufferSize)
 
-                ' This pumps UI messages about every 500 KB, so the window stays responsive
-                ' without the cost of doing it on every chunk.
-                If UploadProgress.Value Mod 500 = 0 Then
-                    Application.DoEvents()
-                End If
-            End If
-        Loop While bytesRead > 0
-
-        uploadStream.Close()
-        uploadStream.Dispose()
-        uploadStream = Nothing
-
-        fileStream.Close()
-        fileStream.Dispose()
-        fileStream = Nothing
+                        ' This pumps UI messages about every 500 KB, so the window stays responsive
+                        ' without the cost of doing it on every chunk.
+                        If UploadProgress.Value Mod 500 = 0 Then
+                            Application.DoEvents()
+                        End If
+                    End If
+                Loop While bytesRead > 0
+            Finally
+                uploadStream.Close()
+                uploadStream.Dispose()
+                uploadStream = Nothing
+            End Try
+        Finally
+            fileStream.Close()
+            fileStream.Dispose()
+            fileStream = Nothing
+        End Try
 
         response = Nothing
 
