@@ -101,33 +101,33 @@ Module FileSyncHelper
         Try
             Dim Folderpath As String = TryCast(o, String)
 
-            Dim modelComponentCommand2 As SqlCommand
-            Dim modelComponentData1 As SqlDataReader
-            Dim readModelComponents As Boolean
-            Dim modelComponentRecordCommand As SqlCommand
-            Dim modelComponentRecordData As SqlDataReader
+            Dim rowCommand As SqlCommand
+            Dim rowReader As SqlDataReader
+            Dim hasRow As Boolean
+            Dim recordCommand As SqlCommand
+            Dim recordReader As SqlDataReader
 
             pendingFolderId = 0
             pendingFileId = 0
 
             While IsCancelRequested
-                modelComponentCommand2 = New SqlCommand("SELECT * FROM users_tree WHERE relation_path = @folder", DatabaseConnection)
-                modelComponentCommand2.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
-                modelComponentData1 = modelComponentCommand2.ExecuteReader()
-                readModelComponents = modelComponentData1.Read()
+                rowCommand = New SqlCommand("SELECT * FROM users_tree WHERE relation_path = @folder", DatabaseConnection)
+                rowCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
+                rowReader = rowCommand.ExecuteReader()
+                hasRow = rowReader.Read()
 
-                If readModelComponents Then
-                    pendingFolderId = Convert.ToInt32(modelComponentData1("folder_has_folder_child_desktop_id"))
-                    pendingFileId = Convert.ToInt32(modelComponentData1("user_tree_id"))
+                If hasRow Then
+                    pendingFolderId = Convert.ToInt32(rowReader("folder_has_folder_child_desktop_id"))
+                    pendingFileId = Convert.ToInt32(rowReader("user_tree_id"))
                 End If
-                modelComponentData1.Close()
+                rowReader.Close()
 
                 If pendingFolderId > 0 AndAlso pendingFileId > 0 Then
                     SftpClient.Download("/home/syncuser/SharedStore/" & Folderpath & "/" & pendingFileId.ToString & "/" & pendingFolderId.ToString & "/*", TempDirectory + FileSize.ToString & "/" & FileSize.ToString, TraversalMode.MatchFilesShallow, TransferMethod.Move, ActionOnExistingFiles.SkipAll)
-                    modelComponentRecordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & pendingFileId & " AND through_users_tree_folder_id = " & pendingFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
-                    modelComponentRecordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
-                    modelComponentRecordData = modelComponentRecordCommand.ExecuteReader()
-                    modelComponentRecordData.Close()
+                    recordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & pendingFileId & " AND through_users_tree_folder_id = " & pendingFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
+                    recordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
+                    recordReader = recordCommand.ExecuteReader()
+                    recordReader.Close()
                     ImportedFlags(pendingFileId) = True
                 End If
             End While
@@ -143,33 +143,33 @@ Module FileSyncHelper
         Try
 
             Dim Folderpath As String = TryCast(o, String)
-            Dim modelComponentCommand2 As SqlCommand
-            Dim modelComponentData1 As SqlDataReader
-            Dim readModelComponents As Boolean
-            Dim modelComponentRecordCommand As SqlCommand
-            Dim modelComponentRecordData As SqlDataReader
+            Dim rowCommand As SqlCommand
+            Dim rowReader As SqlDataReader
+            Dim hasRow As Boolean
+            Dim recordCommand As SqlCommand
+            Dim recordReader As SqlDataReader
 
             linkedFolderId = 0
             linkedFileId = 0
 
             While IsCancelRequested
-                modelComponentCommand2 = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND through_users_tree_is_logged = '1000100110000' AND deleted = 0", DatabaseConnection)
-                modelComponentCommand2.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
-                modelComponentData1 = modelComponentCommand2.ExecuteReader()
-                readModelComponents = modelComponentData1.Read()
+                rowCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND through_users_tree_is_logged = '1000100110000' AND deleted = 0", DatabaseConnection)
+                rowCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
+                rowReader = rowCommand.ExecuteReader()
+                hasRow = rowReader.Read()
 
-                If readModelComponents Then
-                    linkedFolderId = Convert.ToInt32(modelComponentData1("linked_to_current_id"))
-                    linkedFileId = Convert.ToInt32(modelComponentData1("user_tree_id"))
+                If hasRow Then
+                    linkedFolderId = Convert.ToInt32(rowReader("linked_to_current_id"))
+                    linkedFileId = Convert.ToInt32(rowReader("user_tree_id"))
                 End If
-                modelComponentData1.Close()
+                rowReader.Close()
 
                 If linkedFolderId > 0 AndAlso linkedFileId > 0 Then
                     SftpClient.Download("/home/syncuser/SharedStore/" & Folderpath & "/" & linkedFileId.ToString & "/" & linkedFolderId.ToString & "/*", TempDirectory + FileSize.ToString & "/" & FileSize.ToString, TraversalMode.MatchFilesShallow, TransferMethod.Move, ActionOnExistingFiles.SkipAll)
-                    modelComponentRecordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & linkedFileId & " AND through_users_tree_folder_id = " & linkedFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
-                    modelComponentRecordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
-                    modelComponentRecordData = modelComponentRecordCommand.ExecuteReader()
-                    modelComponentRecordData.Close()
+                    recordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & linkedFileId & " AND through_users_tree_folder_id = " & linkedFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
+                    recordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
+                    recordReader = recordCommand.ExecuteReader()
+                    recordReader.Close()
                     ExportedFlags(linkedFileId) = True
                 End If
             End While
@@ -186,33 +186,33 @@ Module FileSyncHelper
 
             Dim Folderpath As String = TryCast(o, String)
 
-            Dim modelComponentCommand2 As SqlCommand
-            Dim modelComponentData1 As SqlDataReader
-            Dim readModelComponents As Boolean
-            Dim modelComponentRecordCommand As SqlCommand
-            Dim modelComponentRecordData As SqlDataReader
+            Dim rowCommand As SqlCommand
+            Dim rowReader As SqlDataReader
+            Dim hasRow As Boolean
+            Dim recordCommand As SqlCommand
+            Dim recordReader As SqlDataReader
 
             itemFolderId = 0
             itemFileId = 0
 
             While IsCancelRequested
-                modelComponentCommand2 = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND (through_users_tree_is_logged = '1000100110000' AND linked_to_current_id  IS NULL OR linked_to_current_id = '-1') AND deleted = 0", DatabaseConnection)
-                modelComponentCommand2.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
-                modelComponentData1 = modelComponentCommand2.ExecuteReader()
-                readModelComponents = modelComponentData1.Read()
+                rowCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND (through_users_tree_is_logged = '1000100110000' AND linked_to_current_id  IS NULL OR linked_to_current_id = '-1') AND deleted = 0", DatabaseConnection)
+                rowCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
+                rowReader = rowCommand.ExecuteReader()
+                hasRow = rowReader.Read()
 
-                If readModelComponents Then
-                    itemFolderId = Convert.ToInt32(modelComponentData1("folder_has_folder_child_desktop_id"))
-                    itemFileId = Convert.ToInt32(modelComponentData1("user_tree_id"))
+                If hasRow Then
+                    itemFolderId = Convert.ToInt32(rowReader("folder_has_folder_child_desktop_id"))
+                    itemFileId = Convert.ToInt32(rowReader("user_tree_id"))
                 End If
-                modelComponentData1.Close()
+                rowReader.Close()
 
                 If itemFolderId > 0 AndAlso itemFileId > 0 Then
                     SftpClient.Download("/home/syncuser/SharedStore/" & Folderpath & "/" & itemFileId.ToString & "/" & itemFolderId.ToString & "/*", TempDirectory + FileSize.ToString & "/" & FileSize.ToString, TraversalMode.MatchFilesShallow, TransferMethod.Move, ActionOnExistingFiles.SkipAll)
-                    modelComponentRecordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & itemFileId & " AND through_users_tree_folder_id = " & itemFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
-                    modelComponentRecordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
-                    modelComponentRecordData = modelComponentRecordCommand.ExecuteReader()
-                    modelComponentRecordData.Close()
+                    recordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & itemFileId & " AND through_users_tree_folder_id = " & itemFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
+                    recordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
+                    recordReader = recordCommand.ExecuteReader()
+                    recordReader.Close()
                     ProcessedFlags(itemFileId) = True
                 End If
             End While
@@ -229,33 +229,33 @@ Module FileSyncHelper
         Try
 
             Dim Folderpath As String = TryCast(o, String)
-            Dim modelComponentCommand2 As SqlCommand
-            Dim modelComponentData1 As SqlDataReader
-            Dim readModelComponents As Boolean
-            Dim modelComponentRecordCommand As SqlCommand
-            Dim modelComponentRecordData As SqlDataReader
+            Dim rowCommand As SqlCommand
+            Dim rowReader As SqlDataReader
+            Dim hasRow As Boolean
+            Dim recordCommand As SqlCommand
+            Dim recordReader As SqlDataReader
 
             entryFolderId = 0
             entryFileId = 0
 
             While IsCancelRequested
-                modelComponentCommand2 = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
-                modelComponentCommand2.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
-                modelComponentData1 = modelComponentCommand2.ExecuteReader()
-                readModelComponents = modelComponentData1.Read()
+                rowCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
+                rowCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
+                rowReader = rowCommand.ExecuteReader()
+                hasRow = rowReader.Read()
 
-                If readModelComponents Then
-                    entryFolderId = Convert.ToInt32(modelComponentData1("through_users_tree_folder_id"))
-                    entryFileId = Convert.ToInt32(modelComponentData1("user_tree_id"))
+                If hasRow Then
+                    entryFolderId = Convert.ToInt32(rowReader("through_users_tree_folder_id"))
+                    entryFileId = Convert.ToInt32(rowReader("user_tree_id"))
                 End If
-                modelComponentData1.Close()
+                rowReader.Close()
 
                 If entryFolderId > 0 AndAlso entryFileId > 0 Then
                     SftpClient.Download("/home/syncuser/SharedStore/" & Folderpath & "/" & entryFileId.ToString & "/" & entryFolderId.ToString & "/*", TempDirectory + FileSize.ToString & "/" & FileSize.ToString, TraversalMode.MatchFilesShallow, TransferMethod.Move, ActionOnExistingFiles.SkipAll)
-                    modelComponentRecordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & entryFileId & " AND through_users_tree_folder_id = " & entryFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
-                    modelComponentRecordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
-                    modelComponentRecordData = modelComponentRecordCommand.ExecuteReader()
-                    modelComponentRecordData.Close()
+                    recordCommand = New SqlCommand("SELECT * FROM users_tree WHERE through_users_tree_folder_name = @folder AND folder_has_folder_child_desktop_id = " & entryFileId & " AND through_users_tree_folder_id = " & entryFolderId & " AND through_users_tree_is_logged = '1000100110100' AND deleted = 0", DatabaseConnection)
+                    recordCommand.Parameters.AddWithValue("@folder", If(Folderpath, String.Empty))
+                    recordReader = recordCommand.ExecuteReader()
+                    recordReader.Close()
                     FailedFlags(entryFileId) = True
                 End If
             End While
@@ -275,10 +275,10 @@ Module FileSyncHelper
         Repofilestream.Seek(0, SeekOrigin.Begin)
         SftpClient.PutFile(Repofilestream, "/home/syncuser/SharedStore/" + TargetFolder + "/" + RemoteFileNames(RemoteFileIndex))
 
-        Dim modelComponentrestorecommand As SqlCommand
-        modelComponentrestorecommand = New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & TargetFolder & "  set modification_flag = '" & BatchId & "' , currently_syncing_files = " & RemoteFileIndex & "", DatabaseConnection)
+        Dim updateCommand As SqlCommand
+        updateCommand = New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & TargetFolder & "  set modification_flag = '" & BatchId & "' , currently_syncing_files = " & RemoteFileIndex & "", DatabaseConnection)
 
-        modelComponentrestorecommand.ExecuteNonQuery()
+        updateCommand.ExecuteNonQuery()
 
     End Sub
 
@@ -289,9 +289,9 @@ Module FileSyncHelper
         Repofilestream.Seek(0, SeekOrigin.Begin)
         SftpClient.PutFile(Repofilestream, "/home/syncuser/SharedStore/" + TargetFolder + "/" + LocalFileNames(LocalFileIndex))
 
-        Dim modelComponentrestorecommand As SqlCommand
-        modelComponentrestorecommand = New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & TargetFolder & "  set modification_flag = '" & BatchId & "' , currently_syncing_files = " & LocalFileIndex & "", DatabaseConnection)
-        modelComponentrestorecommand.ExecuteNonQuery()
+        Dim updateCommand As SqlCommand
+        updateCommand = New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & TargetFolder & "  set modification_flag = '" & BatchId & "' , currently_syncing_files = " & LocalFileIndex & "", DatabaseConnection)
+        updateCommand.ExecuteNonQuery()
 
     End Sub
 
@@ -301,10 +301,10 @@ Module FileSyncHelper
         Repofilestream = TryCast(o, MemoryStream)
         Repofilestream.Seek(0, SeekOrigin.Begin)
         SftpClient.PutFile(Repofilestream, "/home/syncuser/SharedStore/" + TargetFolder + "/" + ArchiveFileNames(ArchiveFileIndex))
-        Dim modelComponentrestorecommand As SqlCommand
+        Dim updateCommand As SqlCommand
 
-        modelComponentrestorecommand = New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & TargetFolder & "  set modification_flag = '" & BatchId & "' , currently_syncing_files = " & ArchiveFileIndex & "", DatabaseConnection)
-        modelComponentrestorecommand.ExecuteNonQuery()
+        updateCommand = New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & TargetFolder & "  set modification_flag = '" & BatchId & "' , currently_syncing_files = " & ArchiveFileIndex & "", DatabaseConnection)
+        updateCommand.ExecuteNonQuery()
 
     End Sub
 
@@ -313,14 +313,14 @@ Module FileSyncHelper
         Dim Repofilestream As MemoryStream
 
         Repofilestream = TryCast(o, MemoryStream)
-        Dim modelComponentrestorecommand As SqlCommand
+        Dim updateCommand As SqlCommand
 
         Repofilestream.Seek(0, SeekOrigin.Begin)
         SftpClient.PutFile(Repofilestream, "/home/syncuser/SharedStore/" + TargetFolder + "/" + ReportFileNames(ReportFileIndex))
 
 
-        modelComponentrestorecommand = New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & TargetFolder & "  set modification_flag = '" & BatchId & "' , currently_syncing_files = " & ReportFileIndex & "", DatabaseConnection)
-        modelComponentrestorecommand.ExecuteNonQuery()
+        updateCommand = New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & TargetFolder & "  set modification_flag = '" & BatchId & "' , currently_syncing_files = " & ReportFileIndex & "", DatabaseConnection)
+        updateCommand.ExecuteNonQuery()
 
     End Sub
 
