@@ -324,13 +324,13 @@ Module FileSyncHelper
 
     End Sub
 
-    Public Sub InsertFileRecord(ByVal table As Object, ByVal value As Object, ByVal fol As Long)
-        Dim ins As New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & table & " set bond_id = " & fol & " where users_tree_id = @value", DatabaseConnection)
-        ins.Parameters.AddWithValue("@value", value)
-        ins.ExecuteNonQuery()
+    Public Sub InsertFileRecord(ByVal table As Object, ByVal value As Object, ByVal bondId As Long)
+        Dim updateCommand As New SqlCommand("set ansi_nulls on  set quoted_identifier on  update " & table & " set bond_id = " & bondId & " where users_tree_id = @value", DatabaseConnection)
+        updateCommand.Parameters.AddWithValue("@value", value)
+        updateCommand.ExecuteNonQuery()
     End Sub
 
-    Public Sub ExecuteInsertCommand(ByVal location As Object, ByVal table As Object, ByVal b As Integer, ByVal v As Integer, ByVal g As Integer, ByVal z As Integer, ByVal value As Object, ByVal fol As Long)
+    Public Sub ExecuteInsertCommand(ByVal tableName As Object, ByVal fileName As Object, ByVal date1 As Integer, ByVal date2 As Integer, ByVal date3 As Integer, ByVal date4 As Integer, ByVal fileData As Object, ByVal bondId As Long)
         Dim cmd As SqlCommand
         Try
 
@@ -340,15 +340,15 @@ Module FileSyncHelper
                 Dim script As String
 
                 cmd = Nothing
-                script = "INSERT INTO " & CStr(location) & "(file_name,date1,date2,date3,date4,file_data,bond_id) VALUES(@name , @fd1 , @fd2 , @fd3 , @scale , @file , @bond)"
+                script = "INSERT INTO " & CStr(tableName) & "(file_name,date1,date2,date3,date4,file_data,bond_id) VALUES(@name , @fd1 , @fd2 , @fd3 , @scale , @file , @bond)"
                 cmd = New SqlCommand(script, DatabaseConnection)
-                cmd.Parameters.Add(New SqlParameter("@name", table))
-                cmd.Parameters.Add(New SqlParameter("@fd1", b))
-                cmd.Parameters.Add(New SqlParameter("@fd2", v))
-                cmd.Parameters.Add(New SqlParameter("@fd3", g))
-                cmd.Parameters.Add(New SqlParameter("@scale", z))
-                cmd.Parameters.Add(New SqlParameter("@file", value))
-                cmd.Parameters.Add(New SqlParameter("@bond", fol))
+                cmd.Parameters.Add(New SqlParameter("@name", fileName))
+                cmd.Parameters.Add(New SqlParameter("@fd1", date1))
+                cmd.Parameters.Add(New SqlParameter("@fd2", date2))
+                cmd.Parameters.Add(New SqlParameter("@fd3", date3))
+                cmd.Parameters.Add(New SqlParameter("@scale", date4))
+                cmd.Parameters.Add(New SqlParameter("@file", fileData))
+                cmd.Parameters.Add(New SqlParameter("@bond", bondId))
                 cmd.ExecuteNonQuery()
             End If
 
@@ -359,7 +359,7 @@ Module FileSyncHelper
 
     End Sub
 
-    Public Sub ExecuteUpdateCommand(ByVal location As Object, ByVal b As Integer, ByVal v As Integer)
+    Public Sub ExecuteUpdateCommand(ByVal tableName As Object, ByVal date1 As Integer, ByVal date2 As Integer)
         Dim cmd As SqlCommand
         Try
 
@@ -367,9 +367,9 @@ Module FileSyncHelper
 
             Else
                 cmd = Nothing
-                cmd = New SqlCommand("INSERT INTO " & CStr(location) & "(date1,date2) VALUES(@fd1 , @fd2)", DatabaseConnection)
-                cmd.Parameters.Add(New SqlParameter("@fd1", b))
-                cmd.Parameters.Add(New SqlParameter("@fd2", v))
+                cmd = New SqlCommand("INSERT INTO " & CStr(tableName) & "(date1,date2) VALUES(@fd1 , @fd2)", DatabaseConnection)
+                cmd.Parameters.Add(New SqlParameter("@fd1", date1))
+                cmd.Parameters.Add(New SqlParameter("@fd2", date2))
 
                 cmd.ExecuteNonQuery()
 
@@ -382,15 +382,15 @@ Module FileSyncHelper
 
     End Sub
 
-    Public Function ReadFileBytes(ByVal fdv As Object) As Byte()
+    Public Function ReadFileBytes(ByVal filePath As Object) As Byte()
         Try
             Dim filebytescontainer() As Byte
             filebytescontainer = Nothing
-            Dim fileinformationobject As System.IO.FileInfo = New System.IO.FileInfo(CStr(fdv))
-            Dim file As Long = fileinformationobject.Length
-            Using fileStream = New System.IO.FileStream(CStr(fdv), System.IO.FileMode.Open, System.IO.FileAccess.Read)
+            Dim fileinformationobject As System.IO.FileInfo = New System.IO.FileInfo(CStr(filePath))
+            Dim fileLength As Long = fileinformationobject.Length
+            Using fileStream = New System.IO.FileStream(CStr(filePath), System.IO.FileMode.Open, System.IO.FileAccess.Read)
                 Using binaryReader = New System.IO.BinaryReader(fileStream)
-                    filebytescontainer = binaryReader.ReadBytes(CInt(file))
+                    filebytescontainer = binaryReader.ReadBytes(CInt(fileLength))
                     Return filebytescontainer
                 End Using
             End Using
@@ -401,13 +401,13 @@ Module FileSyncHelper
         End Try
     End Function
 
-    Public Sub ExecuteCommandText(ByVal o As Object)
+    Public Sub ExecuteCommandText(ByVal tableName As Object)
         Dim cm As SqlCommand
         Dim h As String
         h = ""
         cm = New SqlCommand
         cm = DatabaseConnection.CreateCommand
-        cm.CommandText = "DELETE FROM " + CStr(o) + ""
+        cm.CommandText = "DELETE FROM " + CStr(tableName) + ""
         cm.ExecuteNonQuery()
     End Sub
 
