@@ -68,7 +68,7 @@ Module FileSyncHelper
     Public Sub RunApplication()
 
         Dim createdNew As Boolean = False
-        Dim appMutex As Threading.Mutex = New Threading.Mutex(True, Application.ProductName.ToString(), createdNew)
+        Dim appMutex As Threading.Mutex = New Threading.Mutex(True, Application.ProductName, createdNew)
         If createdNew Then
             If Environment.OSVersion.Version.Major >= 6 Then
                 SetProcessDPIAware()
@@ -82,7 +82,7 @@ Module FileSyncHelper
             appMutex.ReleaseMutex()
             Rebex.Licensing.Key = "YOUR-REBEX-LICENSE-KEY"
         Else
-            MessageBox.Show(Application.ProductName.ToString() & "-process is already running... Stopping..")
+            MessageBox.Show(Application.ProductName & "-process is already running... Stopping..")
         End If
 
     End Sub
@@ -339,7 +339,6 @@ Module FileSyncHelper
             Else
                 Dim script As String
 
-                cmd = Nothing
                 script = "INSERT INTO " & CStr(tableName) & "(file_name,date1,date2,date3,date4,file_data,bond_id) VALUES(@name , @fd1 , @fd2 , @fd3 , @scale , @file , @bond)"
                 cmd = New SqlCommand(script, DatabaseConnection)
                 cmd.Parameters.Add(New SqlParameter("@name", fileName))
@@ -366,7 +365,6 @@ Module FileSyncHelper
             If IsCancelRequested = False Then
 
             Else
-                cmd = Nothing
                 cmd = New SqlCommand("INSERT INTO " & CStr(tableName) & "(date1,date2) VALUES(@fd1 , @fd2)", DatabaseConnection)
                 cmd.Parameters.Add(New SqlParameter("@fd1", date1))
                 cmd.Parameters.Add(New SqlParameter("@fd2", date2))
@@ -385,7 +383,6 @@ Module FileSyncHelper
     Public Function ReadFileBytes(ByVal filePath As Object) As Byte()
         Try
             Dim filebytescontainer() As Byte
-            filebytescontainer = Nothing
             Dim fileinformationobject As System.IO.FileInfo = New System.IO.FileInfo(CStr(filePath))
             Dim fileLength As Long = fileinformationobject.Length
             Using fileStream = New System.IO.FileStream(CStr(filePath), System.IO.FileMode.Open, System.IO.FileAccess.Read)
@@ -403,9 +400,6 @@ Module FileSyncHelper
 
     Public Sub ExecuteCommandText(ByVal tableName As Object)
         Dim cm As SqlCommand
-        Dim h As String
-        h = ""
-        cm = New SqlCommand
         cm = DatabaseConnection.CreateCommand
         cm.CommandText = "DELETE FROM " + CStr(tableName) + ""
         cm.ExecuteNonQuery()
