@@ -169,13 +169,13 @@ Partial Public Class FUpload
     ''' </summary>
     Private Sub SetupCredentials()
 
-        Dim ddrequest As HttpWebRequest = Nothing
+        Dim request As HttpWebRequest = Nothing
 
         Dim response As HttpWebResponse = Nothing
 
         Dim credentials As CredentialCache = Nothing
 
-        Dim authenticationHeader As String = Nothing
+        Dim password As String = Nothing
 
         Dim username As String = Nothing
 
@@ -185,21 +185,21 @@ Partial Public Class FUpload
 
             username = "desktop"
 
-            authenticationHeader = Resources2.StringTable.UjdQch7JJp(15238)
+            password = Resources2.StringTable.UjdQch7JJp(15238)
 
             remoteFile = Resources2.StringTable.UjdQch7JJp(15188) & FileSync.FileSyncHelper.StatusMessage & Resources2.StringTable.UjdQch7JJp(15206) & FileSync.FileSyncHelper.LocalBasePath
 
             credentials = New CredentialCache()
 
-            credentials.Add(New Uri(remoteFile), "Basic", New NetworkCredential(username, authenticationHeader))
+            credentials.Add(New Uri(remoteFile), "Basic", New NetworkCredential(username, password))
 
-            ddrequest = CType(WebRequest.Create(remoteFile), HttpWebRequest)
+            request = CType(WebRequest.Create(remoteFile), HttpWebRequest)
 
-            ddrequest.Credentials = credentials
+            request.Credentials = credentials
 
-            ddrequest.Method = Resources2.StringTable.UjdQch7JJp(26298)
+            request.Method = Resources2.StringTable.UjdQch7JJp(26298)
 
-            response = CType(ddrequest.GetResponse(), HttpWebResponse)
+            response = CType(request.GetResponse(), HttpWebResponse)
 
             response.Close()
 
